@@ -25,21 +25,11 @@ Partial Friend NotInheritable Class SetupDialogForm
         End Set
     End Property
 
+    ' The panel has no controls for the secondary port; these keep what SetupDialog hands
+    ' them, so that OK writes it back unchanged.
     Public Property UseSecondaryPort As Boolean
-        Get
-            Return False
-        End Get
-        Set(value As Boolean)
-        End Set
-    End Property
 
     Public Property SecondaryPort As Integer
-        Get
-            Return 4031
-        End Get
-        Set(value As Integer)
-        End Set
-    End Property
 
     Public Property PollIntervalMs As Integer
         Get
