@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 Public Class RainSensorClientTests
 
     Private Shared Async Function TestPortAsync(port As Integer) As Task(Of RainSensorClient.TestResult)
@@ -31,12 +28,10 @@ Public Class RainSensorClientTests
 
     <Fact>
     Public Async Function APortWithNothingListeningIsNotConnected() As Task
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        Dim closed As New LoopbackSensor(Nothing)
+        closed.Dispose()
 
-        Dim result = Await TestPortAsync(port)
+        Dim result = Await TestPortAsync(closed.Port)
         Assert.False(result.IsConnected)
         Assert.False(result.IsSafe)
     End Function
