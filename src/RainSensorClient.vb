@@ -150,16 +150,16 @@ Friend NotInheritable Class RainSensorClient
         Dim primaryResult = Await QueryPortAsync(_settings.Host, _settings.PrimaryPort, _settings.ConnectTimeoutMs, _settings.ReadTimeoutMs, CancellationToken.None).ConfigureAwait(False)
         Dim secondaryConnected As Boolean = False
 
-        combinedResult = Merge(combinedResult, primaryResult.Item2)
-        rawParts.Add($"P{_settings.PrimaryPort}:{primaryResult.Item3}")
-        If primaryResult.Item4 <> String.Empty Then errors.Add($"P{_settings.PrimaryPort}:{primaryResult.Item4}")
+        combinedResult = Merge(combinedResult, primaryResult.Result)
+        rawParts.Add($"P{_settings.PrimaryPort}:{primaryResult.RawText}")
+        If primaryResult.ErrorText <> String.Empty Then errors.Add($"P{_settings.PrimaryPort}:{primaryResult.ErrorText}")
 
         If _settings.UseSecondaryPort Then
             Dim secondaryResult = Await QueryPortAsync(_settings.Host, _settings.SecondaryPort, _settings.ConnectTimeoutMs, _settings.ReadTimeoutMs, CancellationToken.None).ConfigureAwait(False)
-            secondaryConnected = secondaryResult.Item1
-            combinedResult = Merge(combinedResult, secondaryResult.Item2)
-            rawParts.Add($"P{_settings.SecondaryPort}:{secondaryResult.Item3}")
-            If secondaryResult.Item4 <> String.Empty Then errors.Add($"P{_settings.SecondaryPort}:{secondaryResult.Item4}")
+            secondaryConnected = secondaryResult.Connected
+            combinedResult = Merge(combinedResult, secondaryResult.Result)
+            rawParts.Add($"P{_settings.SecondaryPort}:{secondaryResult.RawText}")
+            If secondaryResult.ErrorText <> String.Empty Then errors.Add($"P{_settings.SecondaryPort}:{secondaryResult.ErrorText}")
         End If
 
         ' Unknown counts as unsafe. Only a merged Safe result reports safe.
@@ -167,7 +167,7 @@ Friend NotInheritable Class RainSensorClient
         Dim finalError = If(errors.Count = 0, String.Empty, String.Join(" | ", errors))
         ' The result counts as connected if either port connected, even when neither reply could
         ' be parsed.
-        Dim finalIsConnected = primaryResult.Item1 OrElse (_settings.UseSecondaryPort AndAlso secondaryConnected)
+        Dim finalIsConnected = primaryResult.Connected OrElse (_settings.UseSecondaryPort AndAlso secondaryConnected)
 
         ' All four fields are written under one lock, so readers never see a safe flag from one
         ' test paired with errors from another.
@@ -200,10 +200,9 @@ Friend NotInheritable Class RainSensorClient
     End Function
 
     ''' <summary>
-    ''' The tuple holds the connected flag, the parsed result, the raw reply text and the error
-    ''' text, in that order. The error text is empty on success.
+    ''' The error text is empty on success.
     ''' </summary>
-    Private Shared Async Function QueryPortAsync(host As String, port As Integer, connectTimeoutMs As Integer, readTimeoutMs As Integer, ct As CancellationToken) As Task(Of (Boolean, QueryResult, String, String))
+    Private Shared Async Function QueryPortAsync(host As String, port As Integer, connectTimeoutMs As Integer, readTimeoutMs As Integer, ct As CancellationToken) As Task(Of (Connected As Boolean, Result As QueryResult, RawText As String, ErrorText As String))
         Dim client As New TcpClient()
 
         Try
