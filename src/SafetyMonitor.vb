@@ -18,9 +18,9 @@ Public Class SafetyMonitor
     ''' parse.
     ''' </summary>
     Private Const DefaultHost As String = "127.0.0.1"
-    Private Const DefaultPrimaryPort As Integer = 4030
-    Private Const DefaultSecondaryPort As Integer = 4031
-    Private Const DefaultPollMs As Integer = 2000
+    Friend Const DefaultPrimaryPort As Integer = 4030
+    Friend Const DefaultSecondaryPort As Integer = 4031
+    Friend Const DefaultPollMs As Integer = 2000
     Private Const DefaultConnectTimeoutMs As Integer = 1500
     Private Const DefaultReadTimeoutMs As Integer = 1500
 
@@ -234,7 +234,7 @@ Public Class SafetyMonitor
         Using profile As New Profile()
             profile.DeviceType = "SafetyMonitor"
             Return New RainSensorClient.Settings() With {
-                .Host = profile.GetValue("EvriMex.SafetyMonitor", "Host", String.Empty, DefaultHost),
+                .Host = profile.GetValue(DriverRegistration.DriverId, "Host", String.Empty, DefaultHost),
                 .PrimaryPort = ReadInt(profile, "PrimaryPort", DefaultPrimaryPort),
                 .SecondaryPort = ReadInt(profile, "SecondaryPort", DefaultSecondaryPort),
                 .UseSecondaryPort = ReadBool(profile, "UseSecondaryPort", True),
@@ -248,20 +248,20 @@ Public Class SafetyMonitor
     Private Shared Sub SaveSettings(settings As RainSensorClient.Settings)
         Using profile As New Profile()
             profile.DeviceType = "SafetyMonitor"
-            profile.WriteValue("EvriMex.SafetyMonitor", "Host", settings.Host)
-            profile.WriteValue("EvriMex.SafetyMonitor", "PrimaryPort", settings.PrimaryPort.ToString(CultureInfo.InvariantCulture))
-            profile.WriteValue("EvriMex.SafetyMonitor", "SecondaryPort", settings.SecondaryPort.ToString(CultureInfo.InvariantCulture))
+            profile.WriteValue(DriverRegistration.DriverId, "Host", settings.Host)
+            profile.WriteValue(DriverRegistration.DriverId, "PrimaryPort", settings.PrimaryPort.ToString(CultureInfo.InvariantCulture))
+            profile.WriteValue(DriverRegistration.DriverId, "SecondaryPort", settings.SecondaryPort.ToString(CultureInfo.InvariantCulture))
             ' Boolean.ToString writes "True" or "False", which Boolean.TryParse in ReadBool
             ' reads back regardless of case.
-            profile.WriteValue("EvriMex.SafetyMonitor", "UseSecondaryPort", settings.UseSecondaryPort.ToString())
-            profile.WriteValue("EvriMex.SafetyMonitor", "PollIntervalMs", settings.PollIntervalMs.ToString(CultureInfo.InvariantCulture))
-            profile.WriteValue("EvriMex.SafetyMonitor", "ConnectTimeoutMs", settings.ConnectTimeoutMs.ToString(CultureInfo.InvariantCulture))
-            profile.WriteValue("EvriMex.SafetyMonitor", "ReadTimeoutMs", settings.ReadTimeoutMs.ToString(CultureInfo.InvariantCulture))
+            profile.WriteValue(DriverRegistration.DriverId, "UseSecondaryPort", settings.UseSecondaryPort.ToString())
+            profile.WriteValue(DriverRegistration.DriverId, "PollIntervalMs", settings.PollIntervalMs.ToString(CultureInfo.InvariantCulture))
+            profile.WriteValue(DriverRegistration.DriverId, "ConnectTimeoutMs", settings.ConnectTimeoutMs.ToString(CultureInfo.InvariantCulture))
+            profile.WriteValue(DriverRegistration.DriverId, "ReadTimeoutMs", settings.ReadTimeoutMs.ToString(CultureInfo.InvariantCulture))
         End Using
     End Sub
 
     Private Shared Function ReadInt(profile As Profile, key As String, defaultValue As Integer) As Integer
-        Dim text As String = profile.GetValue("EvriMex.SafetyMonitor", key, String.Empty, defaultValue.ToString(CultureInfo.InvariantCulture))
+        Dim text As String = profile.GetValue(DriverRegistration.DriverId, key, String.Empty, defaultValue.ToString(CultureInfo.InvariantCulture))
         Dim value As Integer
         ' An empty or non-numeric stored value gives defaultValue instead of throwing.
         If Integer.TryParse(text, value) Then
@@ -271,7 +271,7 @@ Public Class SafetyMonitor
     End Function
 
     Private Shared Function ReadBool(profile As Profile, key As String, defaultValue As Boolean) As Boolean
-        Dim text As String = profile.GetValue("EvriMex.SafetyMonitor", key, String.Empty, defaultValue.ToString())
+        Dim text As String = profile.GetValue(DriverRegistration.DriverId, key, String.Empty, defaultValue.ToString())
         Dim value As Boolean
         ' Any text other than true or false, in any case, gives defaultValue.
         If Boolean.TryParse(text, value) Then

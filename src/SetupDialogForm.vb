@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class SetupDialogForm
         StyleTextBox(_txtHost)
         ' These start values are overwritten from the profile by SetupDialog before the form
         ' is shown.
-        ConfigureNumeric(_numPrimaryPort, 1, 65535, 4030)
+        ConfigureNumeric(_numPrimaryPort, 1, 65535, SafetyMonitor.DefaultPrimaryPort)
         AddRow(commTable, 0, "IP ADDRESS / HOST", _txtHost)
         AddRow(commTable, 1, "PRIMARY PORT", _numPrimaryPort)
 
@@ -142,7 +142,7 @@ Partial Friend NotInheritable Class SetupDialogForm
         timingTable.RowStyles.Add(New RowStyle(SizeType.Absolute, 36))
         timingGroup.Controls.Add(timingTable)
 
-        ConfigureNumeric(_numPollMs, 250, 60000, 2000)
+        ConfigureNumeric(_numPollMs, 250, 60000, SafetyMonitor.DefaultPollMs)
         ConfigureNumeric(_numConnectTimeout, 250, 10000, 2000)
         ConfigureNumeric(_numReadTimeout, 250, 10000, 2000)
         AddRow(timingTable, 0, "POLL INTERVAL (ms)", _numPollMs)
@@ -255,7 +255,7 @@ Partial Friend NotInheritable Class SetupDialogForm
             Dim settings As New RainSensorClient.Settings() With {
                 .Host = DriverHost,
                 .PrimaryPort = PrimaryPort,
-                .SecondaryPort = 4031,
+                .SecondaryPort = SafetyMonitor.DefaultSecondaryPort,
                 .UseSecondaryPort = False,
                 .PollIntervalMs = PollIntervalMs,
                 .ConnectTimeoutMs = ConnectTimeoutMs,
