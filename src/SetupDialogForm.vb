@@ -21,7 +21,7 @@ Partial Friend NotInheritable Class SetupDialogForm
         Set(value As Integer)
             ' NumericUpDown throws ArgumentOutOfRangeException for a value outside the
             ' Minimum..Maximum set in the constructor, which is 1 to 65535 here.
-            _numPrimaryPort.Value = CDec(value)
+            _numPrimaryPort.Value = value
         End Set
     End Property
 
@@ -37,7 +37,7 @@ Partial Friend NotInheritable Class SetupDialogForm
         End Get
         Set(value As Integer)
             ' The accepted range is 250 to 60000; anything outside it throws.
-            _numPollMs.Value = CDec(value)
+            _numPollMs.Value = value
         End Set
     End Property
 
@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class SetupDialogForm
         End Get
         Set(value As Integer)
             ' The accepted range is 250 to 10000; anything outside it throws.
-            _numConnectTimeout.Value = CDec(value)
+            _numConnectTimeout.Value = value
         End Set
     End Property
 
@@ -57,7 +57,7 @@ Partial Friend NotInheritable Class SetupDialogForm
         End Get
         Set(value As Integer)
             ' The accepted range is 250 to 10000; anything outside it throws.
-            _numReadTimeout.Value = CDec(value)
+            _numReadTimeout.Value = value
         End Set
     End Property
 
@@ -210,9 +210,9 @@ Partial Friend NotInheritable Class SetupDialogForm
     Private Shared Sub ConfigureNumeric(box As NumericUpDown, minimum As Integer, maximum As Integer, defaultValue As Integer)
         ' Order matters: Value must lie within Minimum..Maximum when it is assigned. The
         ' default Maximum is 100, so assigning 4030 before raising Maximum would throw.
-        box.Minimum = CDec(minimum)
-        box.Maximum = CDec(maximum)
-        box.Value = CDec(defaultValue)
+        box.Minimum = minimum
+        box.Maximum = maximum
+        box.Value = defaultValue
         box.ThousandsSeparator = False
         box.BackColor = Color.FromArgb(18, 22, 26)
         box.ForeColor = Color.FromArgb(120, 255, 170)
