@@ -115,9 +115,8 @@ Friend NotInheritable Class RainSensorClient
     Private Shared Function ParseReply(raw As String) As QueryResult
         If String.IsNullOrWhiteSpace(raw) Then Return QueryResult.Unknown
 
-        Dim s = raw.Trim()
         Dim sb As New StringBuilder()
-        For Each ch As Char In s
+        For Each ch As Char In raw
             ' Whitespace and control characters are dropped before matching, so a reply such as "#
             ' r :" still matches "#R:".
             If Char.IsControl(ch) OrElse Char.IsWhiteSpace(ch) Then Continue For
