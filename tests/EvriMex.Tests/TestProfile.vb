@@ -6,23 +6,21 @@ Imports ASCOM.Utilities
 ''' belong to the collection "Profile", so that they do not run at once.
 ''' </summary>
 Friend Module TestProfile
-    Public Const DriverId As String = "EvriMex.SafetyMonitor"
-
     Public Function Read(name As String) As String
         Using profile As New Profile() With {.DeviceType = "SafetyMonitor"}
-            Return profile.GetValue(DriverId, name, String.Empty, Nothing)
+            Return profile.GetValue(DriverRegistration.DriverId, name, String.Empty, Nothing)
         End Using
     End Function
 
     Public Sub Write(name As String, value As String)
         Using profile As New Profile() With {.DeviceType = "SafetyMonitor"}
-            profile.WriteValue(DriverId, name, value)
+            profile.WriteValue(DriverRegistration.DriverId, name, value)
         End Using
     End Sub
 
     Public Sub Clear()
         Using profile As New Profile() With {.DeviceType = "SafetyMonitor"}
-            profile.Unregister(DriverId)
+            profile.Unregister(DriverRegistration.DriverId)
         End Using
     End Sub
 
